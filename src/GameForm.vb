@@ -336,7 +336,7 @@ Public Class GameForm
                     Using textBg As New SolidBrush(Color.FromArgb(180, Color.Black))
                         g.FillRectangle(textBg, rect)
                     End Using
-                    g.DrawString(exp, font, Brushes.White, rect.X + 5, rect.Y + 3)
+                    g.DrawString(exp, font, Brushes.White, New RectangleF(rect.X + 5, rect.Y + 3, 220, areaSize.Height))
                 End Using
             End If
         Next
