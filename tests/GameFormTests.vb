@@ -18,10 +18,6 @@ Public Class GameFormTests
         Return GetType(GameForm).GetField(name, Flags).GetValue(form)
     End Function
 
-    Private Shared Sub SetField(form As GameForm, name As String, value As Object)
-        GetType(GameForm).GetField(name, Flags).SetValue(form, value)
-    End Sub
-
     Private Shared Sub Tick(form As GameForm, Optional times As Integer = 1)
         For i = 1 To times
             GetType(GameForm).GetMethod("OnTick", Flags).Invoke(form, {Nothing, EventArgs.Empty})
