@@ -67,12 +67,12 @@ Public Class GameForm
         shipSprite = CreateShipSprite()
         objectSprite = CreateObjectSprite()
         ' Any failure here only shows a warning, and the game keeps running. Players not yet
-        ' assigned stay Nothing, and the ?. calls skip them.
+        ' assigned stay Nothing, and PlayEffect and the ?. call skip them.
         Try
-            collectSound = New SoundPlayer("collect.wav")
-            vanishSound = New SoundPlayer("vanish.wav")
-            bgMusic = New SoundPlayer("bg.wav")
-            thunderSound = New SoundPlayer("thunder.wav")
+            collectSound = LoadSound("collect.wav")
+            vanishSound = LoadSound("vanish.wav")
+            bgMusic = LoadSound("bg.wav")
+            thunderSound = LoadSound("thunder.wav")
             bgMusic.PlayLooping()
         Catch ex As Exception
             MessageBox.Show("Error loading sound files: " & ex.Message, "Sound Error", MessageBoxButtons.OK, MessageBoxIcon.Warning)
@@ -97,6 +97,24 @@ Public Class GameForm
         AddHandler Me.KeyUp, AddressOf GameForm_KeyUp
     End Sub
 
+
+    ' Load reads the file at once, so a missing or unreadable file fails here, before the
+    ' player is assigned, and not later in Play.
+    Private Function LoadSound(path As String) As SoundPlayer
+        Dim player As New SoundPlayer(path)
+        player.Load()
+        Return player
+    End Function
+
+    ' SoundPlayer plays one sound at a time, so an effect stops the looping music; the music
+    ' starts again once the effect has finished.
+    Private Sub PlayEffect(effect As SoundPlayer)
+        If effect Is Nothing Then Return
+        Task.Run(Sub()
+                     effect.PlaySync()
+                     bgMusic?.PlayLooping()
+                 End Sub)
+    End Sub
 
     Private Function CreateShipSprite() As Image
         Dim bmp As New Bitmap(50, 50)
@@ -148,8 +166,10 @@ Public Class GameForm
                 ' keeps ticking while the thunder waits.
                 Task.Run(Sub()
                              Threading.Thread.Sleep(thunderDelay)
-                             thunderSound?.Play()
-                             shakeTime = 25
+                             PlayEffect(thunderSound)
+                             ' shakeTime is read and counted down by the UI timer, so it is set on
+                             ' the UI thread.
+                             BeginInvoke(New MethodInvoker(Sub() shakeTime = 25))
                          End Sub)
             End If
 
@@ -176,14 +196,18 @@ Public Class GameForm
         ' enumeration.
         For Each obj In objects.ToList()
             obj.Position = New PointF(obj.Position.X + CSng(obj.Drift) * 1.3F, obj.Position.Y + 0.4F)
-            If obj.Position.Y > ClientSize.Height + 60 Then obj.Position = GetRandomPointAboveBottom()
+            If obj.Position.Y > ClientSize.Height + 60 Then
+                obj.Position = GetRandomPointAboveBottom()
+                obj.IsVanished = False
+                obj.VanishProgress = 0
+            End If
             If IsPointInTriangle(obj.Center, GetTrianglePolygon()) AndAlso Not obj.IsVanished Then
                 ' Each tick adds 0.02 to 0.04, so an item fades out after about 25 to 50 ticks
                 ' inside the triangle.
                 obj.VanishProgress += 0.02F + CSng(rnd.NextDouble()) * 0.02F
                 If obj.VanishProgress >= 1 Then
                     obj.IsVanished = True
-                    vanishSound?.Play()
+                    PlayEffect(vanishSound)
                     obj.Explanation = PickExplanation()
                 End If
             End If
@@ -192,7 +216,7 @@ Public Class GameForm
             If Not obj.IsVanished AndAlso ship.IntersectsWith(obj.Bounds) Then
                 score += 1
                 lblScore.Text = "Score: " & CStr(score)
-                collectSound?.Play()
+                PlayEffect(collectSound)
                 obj.Position = GetRandomPointAboveBottom()
             End If
         Next
@@ -274,7 +298,9 @@ Public Class GameForm
         Using triFill As New SolidBrush(Color.FromArgb(80, Color.Black))
             g.FillPolygon(triFill, tri)
         End Using
-        g.DrawPolygon(New Pen(Color.DarkBlue, 3), tri)
+        Using triPen As New Pen(Color.DarkBlue, 3)
+            g.DrawPolygon(triPen, tri)
+        End Using
 
         g.DrawImage(shipSprite, ship)
 
@@ -342,7 +368,9 @@ Public Class GameForm
         Next
 
         g.ResetTransform()
-        g.DrawString("Controls: ←↑↓→ move | P pause", New Font("Segoe UI", 9), Brushes.White, 10, ClientSize.Height - 25)
+        Using hintFont As New Font("Segoe UI", 9)
+            g.DrawString("Controls: ←↑↓→ move | P pause", hintFont, Brushes.White, 10, ClientSize.Height - 25)
+        End Using
     End Sub
 
     Private Function GetTrianglePolygon() As PointF()

@@ -104,6 +104,32 @@ Public Class GameFormTests
             Assert.Equal("Score: 1", CType(GetField(form, "lblScore"), Label).Text)
             Assert.True(item.Position.Y < 140)
         End Using
+
+        ' A missing effect sound shows the warning at the start (closed here by a timer), and the
+        ' game then collects without it.
+        IO.File.Move("collect.wav", "collect.wav.hidden")
+        Dim warnings = 0
+        Dim closeWarning As New Timer With {.Interval = 200}
+        AddHandler closeWarning.Tick, Sub()
+                                          For Each shown In Application.OpenForms.Cast(Of Form).ToList()
+                                              shown.Close()
+                                              warnings += 1
+                                          Next
+                                      End Sub
+        Try
+            closeWarning.Start()
+            Using form As New KeyedGameForm()
+                closeWarning.Stop()
+                Assert.Equal(1, warnings)
+                Dim shipRect = Ship(form)
+                SetItems(form, New FloatingObject(New PointF(shipRect.X + 25, shipRect.Y + 25), 20, 0))
+                Tick(form)
+                Assert.Equal(1, CInt(GetField(form, "score")))
+            End Using
+        Finally
+            closeWarning.Dispose()
+            IO.File.Move("collect.wav.hidden", "collect.wav")
+        End Try
     End Sub
 
     <Fact>
@@ -122,6 +148,12 @@ Public Class GameFormTests
             Assert.NotEmpty(inside.Explanation)
             Assert.False(outside.IsVanished)
             Assert.Equal(0, outside.VanishProgress)
+
+            ' Drifting off the bottom brings it back at the top as a fresh item.
+            inside.Position = New PointF(centre.X, form.ClientSize.Height + 61)
+            Tick(form)
+            Assert.False(inside.IsVanished)
+            Assert.True(inside.VanishProgress < 0.05F)
         End Using
     End Sub
 
