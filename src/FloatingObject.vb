@@ -16,7 +16,7 @@ Public Class FloatingObject
 
     Public ReadOnly Property Center As PointF
         Get
-            Return New PointF(Position.X, Position.Y)
+            Return Position
         End Get
     End Property
 
