@@ -280,11 +280,10 @@ Public Class GameForm
                     ' 128 + 127·sin spans 1..255 for the blue channel. A full flash adds 76, so
                     ' the Min stops Color.FromArgb from receiving values above 255.
                     Dim waveIntensity = CInt(128 + 127 * Math.Sin(i / 40.0 + waveOffset))
-                    Dim waveColor = Color.FromArgb(255, 0, 0, waveIntensity)
                     ' Add lightning flash tint
                     Dim lightningBoost = CInt(lightningAlpha * 0.3)
                     Dim finalIntensity = Math.Min(255, waveIntensity + lightningBoost)
-                    waveColor = Color.FromArgb(255, 0, 0, finalIntensity)
+                    Dim waveColor = Color.FromArgb(255, 0, 0, finalIntensity)
 
                     Using linePen As New Pen(waveColor, 2)
                         g2.DrawLine(linePen, 0, i, ClientSize.Width, i)
