@@ -215,7 +215,7 @@ Public Class GameForm
             ' top.
             If Not obj.IsVanished AndAlso ship.IntersectsWith(obj.Bounds) Then
                 score += 1
-                lblScore.Text = "Score: " & CStr(score)
+                lblScore.Text = "Score: " & score
                 PlayEffect(collectSound)
                 obj.Position = GetRandomPointAboveBottom()
             End If
