@@ -5,7 +5,7 @@ Imports System.Media
 Public Class GameForm
     Inherits Form
 
-    Private seaTimer As Timer
+    Private gameTimer As Timer
     Private ship As RectangleF
     Private shipSpeed As Single = 6
 
@@ -79,9 +79,9 @@ Public Class GameForm
         End Try
 
         ' 1000 / 60 is rounded to a 17 ms interval.
-        seaTimer = New Timer With {.Interval = CInt(1000 / fps)}
-        AddHandler seaTimer.Tick, AddressOf OnTick
-        seaTimer.Start()
+        gameTimer = New Timer With {.Interval = CInt(1000 / fps)}
+        AddHandler gameTimer.Tick, AddressOf OnTick
+        gameTimer.Start()
 
         ' Radius is 20..39 because the upper bound is exclusive. Drift is -1..1, giving up to 1.3
         ' px of sideways movement per tick.
